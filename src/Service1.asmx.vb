@@ -161,11 +161,8 @@ Public Class InterfaseEvoSap
         Dim PartidaAnt As String
         '---- Constantes del Server de SAP
         Dim oJournalEntry As SAPbobsCOM.JournalEntries
-        Dim super As System.Guid = New Guid("632F4591-AA62-4219-8FB6-22BCF5F60090")
-        Dim SBOComObj As System.Type = System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(super)
-        'usamos el metodo CreateInstance del system.Activator
-        Company1 = _
-            CType(System.Activator.CreateInstance(SBOComObj), SAPbobsCOM.Company)
+        'usamos CreateObject con el ProgId de la compañia
+        Company1 = CreateObject("SAPbobsCOM.Company")
 
         cnn.Open()
 
@@ -325,11 +322,8 @@ Public Class InterfaseEvoSap
         Dim Contador As Integer = 0
         '---- Constantes del Server de SAP
         Dim oJournalEntry As SAPbobsCOM.Payments
-        Dim super As System.Guid = New Guid("632F4591-AA62-4219-8FB6-22BCF5F60090")
-        Dim SBOComObj As System.Type = System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(super)
-        'usamos el metodo CreateInstance del system.Activator
-        Company1 = _
-            CType(System.Activator.CreateInstance(SBOComObj), SAPbobsCOM.Company)
+        'usamos CreateObject con el ProgId de la compañia
+        Company1 = CreateObject("SAPbobsCOM.Company")
 
         cnn.Open()
 

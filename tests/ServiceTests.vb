@@ -82,4 +82,20 @@ Public Class ServiceTests
         Assert.StartsWith("Las cuentas contables 2199 no existen en SAP", mensaje)
         Assert.StartsWith("102|-2146232060|Las cuentas contables 2199 no existen en SAP", log(1))
     End Sub
+
+    <Fact>
+    Public Sub ContabilizacionRunsToTheLicenceRefusalAndLogsIt()
+        Dim estado As String = Nothing
+        Assert.Equal({"101||Iniciando el proceso de Contabilizacion", "101|-8000|The license server localhost:30000 refused the license"},
+                     Logged(Sub() estado = Service.Contabilizacion(StSQL, "localhost", "SBODemo", "6", "sa", "sa", "manager", "manager", "ln_English", "localhost:30000", 101)))
+        Assert.Equal("Conexion Fallida - The license server localhost:30000 refused the license", estado)
+    End Sub
+
+    <Fact>
+    Public Sub TrasladoChequesRunsToTheLicenceRefusalAndLogsIt()
+        Dim estado As String = Nothing
+        Assert.Equal({"101||Iniciando el proceso de Traslado de Cheques", "101|-8000|The license server localhost:30000 refused the license"},
+                     Logged(Sub() estado = Service.TrasladoCheques(StSQL, "localhost", "SBODemo", "6", "sa", "sa", "manager", "manager", "ln_English", "localhost:30000", 101, "BI", "01")))
+        Assert.Equal("Conexion Fallida - The license server localhost:30000 refused the license", estado)
+    End Sub
 End Class
