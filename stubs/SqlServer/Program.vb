@@ -108,6 +108,7 @@ Module Program
     End Function
 
     ' COLMETADATA: integers as INTN, other numbers as FLTN, dates as DATETIMN, booleans as BITN, the rest as NVARCHAR.
+    ' Here &H27 marks an 8-byte INTN; on the wire it is INTN (&H26) of size 8.
     Private Function WriteColumns(w As BinaryWriter, reader As NpgsqlDataReader) As Byte()
         Dim types(reader.FieldCount - 1) As Byte
         w.Write(CByte(&H81)) : w.Write(CUShort(types.Length))
