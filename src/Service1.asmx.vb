@@ -38,7 +38,7 @@ Public Class InterfaseEvoSap
             Query = "execute gt.SAP_Contabilizacion_Consulta " & codppl
             da.SelectCommand = New SqlClient.SqlCommand(Query, cnn)
             da.Fill(dte)
-            Empresa = dte.Tables(0).Rows(0).Item(0).ToString
+            Empresa = If(dte.Tables(0).Rows.Count = 0, "", dte.Tables(0).Rows(0).Item(0).ToString)
         Catch exc As SqlClient.SqlException
 
             '- Inicio de LOG
@@ -78,7 +78,7 @@ Public Class InterfaseEvoSap
             Query = "execute gt.sap_pagos_efectuados_consulta " & codppl
             da.SelectCommand = New SqlClient.SqlCommand(Query, cnn)
             da.Fill(dte)
-            Empresa = dte.Tables(0).Rows(0).Item(0).ToString
+            Empresa = If(dte.Tables(0).Rows.Count = 0, "", dte.Tables(0).Rows(0).Item(0).ToString)
         Catch exc As SqlClient.SqlException
 
             '- Inicio de LOG

@@ -43,6 +43,7 @@ Public Class ServiceTests
         Dim poliza As DataSet = Nothing
         Assert.Equal({"101||Se Obtuvo la Póliza para Consultar"}, Logged(Sub() poliza = Service.GetPoliza(StSQL, 101)))
         Assert.Equal({"PLANILLA|5101|Sueldos|1000|0", "PLANILLA|2101|Sueldos por pagar|0|952", "PLANILLA|2105|IGSS laboral|0|48"}, Rows(poliza.Tables(0)))
+        Assert.Empty(Service.GetPoliza(StSQL, 103).Tables(0).Rows)
     End Sub
 
     <Fact>
@@ -53,6 +54,7 @@ Public Class ServiceTests
         Assert.Equal({"Ana Lopez", "Luis Perez"}, {rows(0)("CardName"), rows(1)("CardName")})
         Assert.Equal({500.0, 452.0}, {rows(0)("SumPaid"), rows(1)("SumPaid")})
         Assert.Equal(#11/30/2026#, rows(0)("DueDate"))
+        Assert.Empty(Service.GetCheques(StSQL, 102).Tables(0).Rows)
     End Sub
 
     <Fact>
