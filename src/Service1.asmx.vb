@@ -491,6 +491,7 @@ Public Class InterfaseEvoSap
             '- Fin de LOG
         End Try
 
+        cnn.Close()
         Return dte
     End Function
 
@@ -528,6 +529,7 @@ Public Class InterfaseEvoSap
             Empresa = exc.Message
         End Try
 
+        cnn.Close()
         Return Empresa
     End Function
 End Class

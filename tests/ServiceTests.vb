@@ -2,6 +2,8 @@
 Public Class ServiceTests
     Private ReadOnly Service As New InterfaseEvoSap
     Private ReadOnly StSQL As String = "Data Source=127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433") & ";User ID=sa;Password=sa"
+    ' A pool of one connection: a job that leaves its connection open makes the next call time out
+    Private ReadOnly OneConnection As String = StSQL & ";Max Pool Size=1;Connect Timeout=2"
 
     ' The rows of a result, each as its values joined by |
     Private Shared Function Rows(table As DataTable) As String()
@@ -62,6 +64,8 @@ Public Class ServiceTests
         Dim cuentas As DataSet = Nothing
         Assert.Equal({"101||Se ejecutó la validación de Cuentas en SAP"}, Logged(Sub() cuentas = Service.GetValidacionCuentas(StSQL, 101)))
         Assert.Equal({"2101|Sueldos por pagar", "2105|IGSS por pagar", "5101|Sueldos y salarios"}, Rows(cuentas.Tables(0)))
+        Service.GetValidacionCuentas(OneConnection, 101)
+        Assert.Equal(3, Service.GetValidacionCuentas(OneConnection, 101).Tables(0).Rows.Count)
     End Sub
 
     <Fact>
@@ -69,6 +73,8 @@ Public Class ServiceTests
         Dim mensaje As String = Nothing
         Assert.Equal({"101||Se ejecutó la validación de Cuentas en SAP - Mensaje Error"}, Logged(Sub() mensaje = Service.GetValidacionCuentasMSGError(StSQL, 101)))
         Assert.Equal("", mensaje)
+        Service.GetValidacionCuentasMSGError(OneConnection, 101)
+        Assert.Equal("", Service.GetValidacionCuentasMSGError(OneConnection, 101))
     End Sub
 
     <Fact>
