@@ -219,7 +219,8 @@ Public Class InterfaseEvoSap
 
                     'Si es otra partida agrega una nueva linea
                     If dte.Tables(0).Rows(i).Item("tipo_partida").ToString <> PartidaAnt Then
-                        oJournalEntry.Add()
+                        lRetCode = oJournalEntry.Add()
+                        If lRetCode <> 0 Then Exit For
                         PartidaAnt = dte.Tables(0).Rows(i).Item("tipo_partida").ToString
                     End If
 
@@ -268,7 +269,7 @@ Public Class InterfaseEvoSap
 
                 Next
                 'Despues el Add ejecuta el consider a las bases de datos
-                lRetCode = oJournalEntry.Add()
+                If lRetCode = 0 Then lRetCode = oJournalEntry.Add()
                 If lRetCode = 0 Then
                     ReturnValue = "Poliza Contabilizada con Exito"
 
