@@ -150,7 +150,6 @@ Public Class InterfaseEvoSap
     <WebMethod()> _
     Public Function Contabilizacion(ByVal stSQL As String, ByVal SAPServer As String, ByVal SAPCompanyDB As String, ByVal SAPDBServerType As String, ByVal SAPDBUserName As String, ByVal SAPDBPassword As String, ByVal SAPUserName As String, ByVal SAPUserPass As String, ByVal SAPLenguage As String, ByVal SAPLicenseServer As String, ByVal CodPPL As Long) As String
         Dim Company1 As SAPbobsCOM.Company
-        Dim Company2 As Integer
         Dim lRetCode As Integer
         Dim dte As New DataSet
         Dim da = New SqlClient.SqlDataAdapter
@@ -311,7 +310,6 @@ Public Class InterfaseEvoSap
     <WebMethod()> _
     Public Function TrasladoCheques(ByVal stSQL As String, ByVal SAPServer As String, ByVal SAPCompanyDB As String, ByVal SAPDBServerType As String, ByVal SAPDBUserName As String, ByVal SAPDBPassword As String, ByVal SAPUserName As String, ByVal SAPUserPass As String, ByVal SAPLenguage As String, ByVal SAPLicenseServer As String, ByVal CodPPL As Long, ByVal Banco As String, ByVal Sucursal As String) As String
         Dim Company1 As SAPbobsCOM.Company
-        Dim Company2 As Integer
         Dim lRetCode As Integer
         Dim dte As New DataSet
         Dim da = New SqlClient.SqlDataAdapter
@@ -319,7 +317,6 @@ Public Class InterfaseEvoSap
         Dim cnn As New SqlClient.SqlConnection(stSQL)
         Dim ReturnValue As String = ""
         Dim query As String
-        Dim PartidaAnt As String
         Dim Contador As Integer = 0
         '---- Constantes del Server de SAP
         Dim oJournalEntry As SAPbobsCOM.Payments
@@ -464,7 +461,6 @@ Public Class InterfaseEvoSap
         Dim da = New SqlClient.SqlDataAdapter
         Dim cmd As New SqlClient.SqlCommand
         Dim cnn As New SqlClient.SqlConnection(stSQL)
-        Dim Empresa As String
 
         cnn.Open()
 
