@@ -200,7 +200,7 @@ Public Class InterfaseEvoSap
             da.SelectCommand = New SqlClient.SqlCommand(query, cnn)
             da.Fill(dte)
 
-            If dte.Tables(0).Rows.Count.ToString = "0" Then
+            If dte.Tables(0).Rows.Count = 0 Then
 
                 '- Inicio de LOG
                 query = "insert into gt.lis_log_interfase_sap(lis_codppl, lis_fecha_traslado, lis_codigo_error, lis_mensaje_error) " & _
@@ -361,7 +361,7 @@ Public Class InterfaseEvoSap
             da.SelectCommand.Parameters.AddWithValue("@Sucursal", Sucursal)
             da.Fill(dte)
 
-            If dte.Tables(0).Rows.Count.ToString = "0" Then
+            If dte.Tables(0).Rows.Count = 0 Then
                 ReturnValue = "No Existen Cheques para Trasladar"
 
                 '- Inicio de LOG
