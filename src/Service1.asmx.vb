@@ -319,7 +319,7 @@ Public Class InterfaseEvoSap
         Dim query As String
         Dim Contador As Integer = 0
         '---- Constantes del Server de SAP
-        Dim oJournalEntry As SAPbobsCOM.Payments
+        Dim oPayment As SAPbobsCOM.Payments
         'usamos CreateObject con el ProgId de la compañia
         Company1 = CreateObject("SAPbobsCOM.Company")
 
@@ -353,7 +353,7 @@ Public Class InterfaseEvoSap
             cmd.ExecuteNonQuery()
             '- Fin de LOG
 
-            oJournalEntry = Company1.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oVendorPayments)
+            oPayment = Company1.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oVendorPayments)
 
             query = "execute gt.sap_pagos_efectuados " & CodPPL & ", @Banco, @Sucursal"
             da.SelectCommand = New SqlClient.SqlCommand(query, cnn)
@@ -375,34 +375,34 @@ Public Class InterfaseEvoSap
 
                 For i = 0 To dte.Tables(0).Rows.Count - 1
 
-                    oJournalEntry.AccountPayments.AccountCode = dte.Tables(0).Rows(i).Item("acctcode")
-                    oJournalEntry.AccountPayments.AccountName = dte.Tables(0).Rows(i).Item("AccountName")
-                    oJournalEntry.AccountPayments.Decription = dte.Tables(0).Rows(i).Item("Description")
-                    oJournalEntry.AccountPayments.SumPaid = dte.Tables(0).Rows(i).Item("SumPaid")
-                    oJournalEntry.AccountPayments.Add()
+                    oPayment.AccountPayments.AccountCode = dte.Tables(0).Rows(i).Item("acctcode")
+                    oPayment.AccountPayments.AccountName = dte.Tables(0).Rows(i).Item("AccountName")
+                    oPayment.AccountPayments.Decription = dte.Tables(0).Rows(i).Item("Description")
+                    oPayment.AccountPayments.SumPaid = dte.Tables(0).Rows(i).Item("SumPaid")
+                    oPayment.AccountPayments.Add()
 
-                    oJournalEntry.Checks.CheckAccount = dte.Tables(0).Rows(i).Item("CardCode")
-                    oJournalEntry.Checks.AccounttNum = dte.Tables(0).Rows(i).Item("AccounttNum")
-                    oJournalEntry.Checks.BankCode = dte.Tables(0).Rows(i).Item("BankCode")
-                    oJournalEntry.Checks.CheckSum = dte.Tables(0).Rows(i).Item("chechksum")
-                    oJournalEntry.Checks.CountryCode = dte.Tables(0).Rows(i).Item("CountryCode")
-                    oJournalEntry.Checks.DueDate = dte.Tables(0).Rows(i).Item("DueDate")
+                    oPayment.Checks.CheckAccount = dte.Tables(0).Rows(i).Item("CardCode")
+                    oPayment.Checks.AccounttNum = dte.Tables(0).Rows(i).Item("AccounttNum")
+                    oPayment.Checks.BankCode = dte.Tables(0).Rows(i).Item("BankCode")
+                    oPayment.Checks.CheckSum = dte.Tables(0).Rows(i).Item("chechksum")
+                    oPayment.Checks.CountryCode = dte.Tables(0).Rows(i).Item("CountryCode")
+                    oPayment.Checks.DueDate = dte.Tables(0).Rows(i).Item("DueDate")
 
-                    oJournalEntry.CardName = dte.Tables(0).Rows(i).Item("CardName")
-                    oJournalEntry.Checks.Add()
+                    oPayment.CardName = dte.Tables(0).Rows(i).Item("CardName")
+                    oPayment.Checks.Add()
 
-                    oJournalEntry.DocType = SAPbobsCOM.BoRcptTypes.rAccount
-                    oJournalEntry.DocTypte = SAPbobsCOM.BoRcptTypes.rAccount
-                    oJournalEntry.DocCurrency = dte.Tables(0).Rows(i).Item("DocCurrency")
-                    oJournalEntry.DocDate = dte.Tables(0).Rows(i).Item("DocDate")
-                    oJournalEntry.DocObjectCode = SAPbobsCOM.BoPaymentsObjectType.bopot_OutgoingPayments
-                    oJournalEntry.LocalCurrency = dte.Tables(0).Rows(i).Item("LocalCurrency")
-                    oJournalEntry.Reference2 = dte.Tables(0).Rows(i).Item("Reference2")
-                    oJournalEntry.Series = dte.Tables(0).Rows(i).Item("Series")
-                    oJournalEntry.TaxDate = dte.Tables(0).Rows(i).Item("TaxDate")
-                    oJournalEntry.JournalRemarks = dte.Tables(0).Rows(i).Item("JournalRemarks")
+                    oPayment.DocType = SAPbobsCOM.BoRcptTypes.rAccount
+                    oPayment.DocTypte = SAPbobsCOM.BoRcptTypes.rAccount
+                    oPayment.DocCurrency = dte.Tables(0).Rows(i).Item("DocCurrency")
+                    oPayment.DocDate = dte.Tables(0).Rows(i).Item("DocDate")
+                    oPayment.DocObjectCode = SAPbobsCOM.BoPaymentsObjectType.bopot_OutgoingPayments
+                    oPayment.LocalCurrency = dte.Tables(0).Rows(i).Item("LocalCurrency")
+                    oPayment.Reference2 = dte.Tables(0).Rows(i).Item("Reference2")
+                    oPayment.Series = dte.Tables(0).Rows(i).Item("Series")
+                    oPayment.TaxDate = dte.Tables(0).Rows(i).Item("TaxDate")
+                    oPayment.JournalRemarks = dte.Tables(0).Rows(i).Item("JournalRemarks")
 
-                    lRetCode = oJournalEntry.Add()
+                    lRetCode = oPayment.Add()
 
                     If lRetCode <> 0 Then
                         Contador = Contador + 1
